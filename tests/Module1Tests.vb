@@ -1,5 +1,17 @@
 Public Class Module1Tests
 
+    ' A temporary certificate store and bindings file for the stand-ins in stubs/, first on PATH.
+    Private ReadOnly strTempFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+    Private ReadOnly strBindingsFile As String = IO.Path.Combine(strTempFolder, "bindings.txt")
+
+    Public Sub New()
+        IO.Directory.CreateDirectory(IO.Path.Combine(strTempFolder, "my"))
+        Environment.SetEnvironmentVariable("CERTUTIL_STORES", strTempFolder)
+        Environment.SetEnvironmentVariable("NETSH_BINDINGS", strBindingsFile)
+        Dim strStubs As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs"))
+        Environment.SetEnvironmentVariable("PATH", strStubs & ":" & Environment.GetEnvironmentVariable("PATH"))
+    End Sub
+
     Private Shared Function Run(ParamArray strArguments() As String) As String
         Dim myWriter As New IO.StringWriter()
         Dim myPreviousOut As IO.TextWriter = Console.Out
@@ -20,6 +32,31 @@ Public Class Module1Tests
         For Each strPort As String In {"0", "65536", "abc"}
             Assert.StartsWith("Please specify a valid port number.", Run("-certificatename", "x", "-portnumber", strPort))
         Next
+    End Sub
+
+    <Fact>
+    Public Sub BindsTheCertificateHashToThePort()
+        Dim strCertificateFile As String = IO.Path.Combine(strTempFolder, "my", "site.pem")
+        Dim myOpenssl As Process = Process.Start("sh", "-c ""openssl req -x509 -newkey rsa:2048 -noenc -subj /CN=site -keyout - > " & strCertificateFile & " 2>/dev/null""")
+        myOpenssl.WaitForExit()
+        Dim strThumbprint As String = New Security.Cryptography.X509Certificates.X509Certificate2(strCertificateFile).Thumbprint
+
+        Run("-certificatename", "site", "-portnumber", "8443")
+        ' Main does not wait for netsh: wait briefly for its whole line.
+        Dim strBindings As String = ""
+        Dim datDeadline As Date = Now.AddSeconds(10)
+        Do Until strBindings.EndsWith(vbLf) OrElse Now > datDeadline
+            Threading.Thread.Sleep(100)
+            If IO.File.Exists(strBindingsFile) Then strBindings = IO.File.ReadAllText(strBindingsFile)
+        Loop
+        Assert.Equal("ipport=0.0.0.0:8443 certstorename=my certhash=" & strThumbprint.ToLower & " appid={ab3c58f7-8316-42e3-bc6e-771d4ce4b201}",
+                     strBindings.Trim().ToLower)
+    End Sub
+
+    <Fact>
+    Public Sub UnknownCertificateIsNotBound()
+        Assert.StartsWith("Certificate Not Found", Run("-certificatename", "missing", "-portnumber", "8443"))
+        Assert.False(IO.File.Exists(strBindingsFile))
     End Sub
 
 End Class
