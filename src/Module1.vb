@@ -52,6 +52,8 @@ Module Module1
                 'Check for an error first of all
                 If strCertutilOutput.Contains("FAILED") Then
                     Console.WriteLine("Certificate Not Found")
+                ElseIf Not strCertutilOutput.Contains("Key Container") Then
+                    Console.WriteLine("Certificate Has No Private Key")
                 Else
                     Dim intStartOfCertHash As Integer = strCertutilOutput.IndexOf("Cert Hash")
                     strCertutilOutput = strCertutilOutput.Remove(0, intStartOfCertHash)

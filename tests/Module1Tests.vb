@@ -12,6 +12,13 @@ Public Class Module1Tests
         Environment.SetEnvironmentVariable("PATH", strStubs & ":" & Environment.GetEnvironmentVariable("PATH"))
     End Sub
 
+    ' Puts a certificate named strName into the "my" store; its private key goes to strKeyOut.
+    Private Function MakeCertificate(strName As String, strKeyOut As String) As String
+        Dim strCertificateFile As String = IO.Path.Combine(strTempFolder, "my", strName & ".pem")
+        Process.Start("sh", "-c ""openssl req -x509 -newkey rsa:2048 -noenc -subj /CN=" & strName & " -keyout " & strKeyOut & " > " & strCertificateFile & " 2>/dev/null""").WaitForExit()
+        Return strCertificateFile
+    End Function
+
     Private Shared Function Run(ParamArray strArguments() As String) As String
         Dim myWriter As New IO.StringWriter()
         Dim myPreviousOut As IO.TextWriter = Console.Out
@@ -36,10 +43,7 @@ Public Class Module1Tests
 
     <Fact>
     Public Sub BindsTheCertificateHashToThePort()
-        Dim strCertificateFile As String = IO.Path.Combine(strTempFolder, "my", "site.pem")
-        Dim myOpenssl As Process = Process.Start("sh", "-c ""openssl req -x509 -newkey rsa:2048 -noenc -subj /CN=site -keyout - > " & strCertificateFile & " 2>/dev/null""")
-        myOpenssl.WaitForExit()
-        Dim strThumbprint As String = New Security.Cryptography.X509Certificates.X509Certificate2(strCertificateFile).Thumbprint
+        Dim strThumbprint As String = New Security.Cryptography.X509Certificates.X509Certificate2(MakeCertificate("site", "-")).Thumbprint
 
         Run("-certificatename", "site", "-portnumber", "8443")
         ' Main does not wait for netsh: wait briefly for its whole line.
@@ -56,6 +60,8 @@ Public Class Module1Tests
     <Fact>
     Public Sub UnknownCertificateIsNotBound()
         Assert.StartsWith("Certificate Not Found", Run("-certificatename", "missing", "-portnumber", "8443"))
+        MakeCertificate("nokey", "/dev/null")
+        Assert.StartsWith("Certificate Has No Private Key", Run("-certificatename", "nokey", "-portnumber", "8443"))
         Assert.False(IO.File.Exists(strBindingsFile))
     End Sub
 
