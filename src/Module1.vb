@@ -15,7 +15,7 @@ Module Module1
         Else
 
             'Process command line switches
-            For intArgumentCounter = 0 To UBound(strStartupArguments)
+            For intArgumentCounter = 0 To UBound(strStartupArguments) - 1
                 Select Case strStartupArguments(intArgumentCounter).ToLower
                     Case "-certificatename"
                         strCertificateName = strStartupArguments(intArgumentCounter + 1).ToString

@@ -36,6 +36,7 @@ Public Class Module1Tests
         Assert.StartsWith("Incorrect number of parameters specified.", Run("-certificatename", "x"))
         Assert.StartsWith("Please specify parameters of -certificatename and -portnumber.", Run("-name", "x", "-portnumber", "443"))
         Assert.StartsWith("Please specify parameters of -certificatename and -portnumber.", Run("-certificatename", "x", "-port", "443"))
+        Assert.StartsWith("Please specify parameters of -certificatename and -portnumber.", Run("-certificatename", "x", "443", "-portnumber"))
         For Each strPort As String In {"0", "65536", "abc"}
             Assert.StartsWith("Please specify a valid port number.", Run("-certificatename", "x", "-portnumber", strPort))
         Next
