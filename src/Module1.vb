@@ -18,9 +18,9 @@ Module Module1
             For intArgumentCounter = 0 To UBound(strStartupArguments) - 1
                 Select Case strStartupArguments(intArgumentCounter).ToLower
                     Case "-certificatename"
-                        strCertificateName = strStartupArguments(intArgumentCounter + 1).ToString
+                        strCertificateName = strStartupArguments(intArgumentCounter + 1)
                     Case "-portnumber"
-                        strPortNumber = strStartupArguments(intArgumentCounter + 1).ToString
+                        strPortNumber = strStartupArguments(intArgumentCounter + 1)
                 End Select
             Next
 
